@@ -89,7 +89,8 @@ Public Class Form1Tests
                         m.SetField("LastErrorStatusLogTime", DateTime.Now.AddSeconds(-31))
                         m.WaitForLog("[ERROR PERSISTS] ")
                         m.StartWeb()
-                        m.WaitForLog("RECOVERED: HA is responding again (Ping=0ms, Web=200 OK)!")
+                        m.WaitForLog("RECOVERED: HA is responding again (Ping=")
+                        Assert.Matches("RECOVERED: HA is responding again \(Ping=\d+ms, Web=200 OK\)!", m.LogText())
                     End Sub)
     End Sub
 
