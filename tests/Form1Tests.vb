@@ -8,11 +8,11 @@ Public Class Form1Tests
     <Fact> Public Sub Start_ShowsHeaderInWindowAndInNewLogFile()
         Monitor.Run(True, {}, Sub(m)
                                   Assert.Equal("DraroFen NetworkMonitor log", m.Form.Text)
-                                  Dim logFile As String = Assert.Single(Directory.GetFiles(m.AppFolder, "networklog_*.txt"))
+                                  Dim logged As String = File.ReadAllText(Assert.Single(Directory.GetFiles(m.AppFolder, "networklog_*.txt")))
                                   For Each expected In {"HA Monitor v4.3", "Monitoring VM: HomeAssistant 2026 | Target: http://127.0.0.1:",
                                                     ">>> STARTUP CHECK: Running initial deep diagnostics <<<", ">>> DEEP INVESTIGATION COMPLETED <<<"}
                                       Assert.Contains(expected, m.Form.Controls(0).Text)
-                                      Assert.Contains(expected, File.ReadAllText(logFile))
+                                      Assert.Contains(expected, logged)
                                   Next
                               End Sub)
     End Sub
