@@ -884,73 +884,75 @@ Public Class Form1
         Try
             ' NetConnectionStatus 2 is Connected in Win32_NetworkAdapter. PhysicalAdapter excludes
             ' virtual adapters.
-            Dim searcher As New Management.ManagementObjectSearcher("SELECT Name, NetConnectionID, PNPDeviceID, GUID FROM Win32_NetworkAdapter WHERE NetConnectionStatus = 2 AND PhysicalAdapter = True")
+            Using searcher As New Management.ManagementObjectSearcher("SELECT Name, NetConnectionID, PNPDeviceID, GUID FROM Win32_NetworkAdapter WHERE NetConnectionStatus = 2 AND PhysicalAdapter = True"), adapters As Management.ManagementObjectCollection = searcher.Get()
 
-            Dim pnpStatus As New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
-            Try
-                ' If this query fails, the dictionary stays empty and every adapter shows "Unknown
-                ' (Run as Admin)".
-                Dim pnpSearcher As New Management.ManagementObjectSearcher("root\WMI", "SELECT InstanceName, Enable FROM MSPower_DeviceEnable")
-                For Each obj As Management.ManagementObject In pnpSearcher.Get()
-                    Dim instanceName As String = obj("InstanceName")?.ToString()
-                    If Not String.IsNullOrEmpty(instanceName) Then
-                        pnpStatus(instanceName) = Convert.ToBoolean(obj("Enable"))
+                Dim pnpStatus As New Dictionary(Of String, Boolean)(StringComparer.OrdinalIgnoreCase)
+                Try
+                    ' If this query fails, the dictionary stays empty and every adapter shows "Unknown
+                    ' (Run as Admin)".
+                    Using pnpSearcher As New Management.ManagementObjectSearcher("root\WMI", "SELECT InstanceName, Enable FROM MSPower_DeviceEnable"), pnpResults As Management.ManagementObjectCollection = pnpSearcher.Get()
+                        For Each obj As Management.ManagementObject In pnpResults
+                            Dim instanceName As String = obj("InstanceName")?.ToString()
+                            If Not String.IsNullOrEmpty(instanceName) Then
+                                pnpStatus(instanceName) = Convert.ToBoolean(obj("Enable"))
+                            End If
+                        Next
+                    End Using
+                Catch
+                End Try
+
+                For Each adapter As Management.ManagementObject In adapters
+                    Dim connName As String = adapter("NetConnectionID")?.ToString()
+                    Dim devName As String = adapter("Name")?.ToString()
+                    Dim pnpDeviceId As String = adapter("PNPDeviceID")?.ToString()
+                    Dim deviceGuid As String = adapter("GUID")?.ToString()
+
+                    sb.AppendLine($"  - Adapter: {connName} ({devName})")
+
+                    Dim allowedToTurnOff As String = "Unknown (Run as Admin)"
+                    If Not String.IsNullOrEmpty(pnpDeviceId) AndAlso pnpStatus.Count > 0 Then
+                        ' The first power entry whose instance name begins with the adapter's PNP
+                        ' device ID is used.
+                        Dim match = pnpStatus.FirstOrDefault(Function(kvp) kvp.Key.StartsWith(pnpDeviceId, StringComparison.OrdinalIgnoreCase))
+                        If match.Key IsNot Nothing Then
+                            allowedToTurnOff = If(match.Value, "TRUE (WARNING: Windows is allowed to turn off adapter!)", "False (OK)")
+                        End If
+                    End If
+                    sb.AppendLine($"    * Windows allowed to turn off device (PnP): {allowedToTurnOff}")
+
+                    If Not String.IsNullOrEmpty(deviceGuid) Then
+                        Dim baseRegPath As String = "SYSTEM\CurrentControlSet\Control\Class\{4d36e972-e325-11ce-bfc1-08002be10318}"
+                        Using baseKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(baseRegPath)
+                            If baseKey IsNot Nothing Then
+                                For Each subKeyName In baseKey.GetSubKeyNames()
+                                    Using subKey As Microsoft.Win32.RegistryKey = baseKey.OpenSubKey(subKeyName)
+                                        If subKey IsNot Nothing Then
+                                            Dim netCfgId As String = subKey.GetValue("NetCfgInstanceId")?.ToString()
+                                            ' Driver subkeys are matched to the adapter by
+                                            ' NetCfgInstanceId. The search stops at the first match.
+                                            If String.Equals(netCfgId, deviceGuid, StringComparison.OrdinalIgnoreCase) Then
+                                                Dim valNames = subKey.GetValueNames()
+                                                For Each vName In valNames
+                                                    ' Only values whose names contain these fragments
+                                                    ' are listed.
+                                                    If vName.IndexOf("EEE", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                                                       vName.IndexOf("Green", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                                                       vName.IndexOf("PowerSaving", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
+                                                       vName.IndexOf("Idle", StringComparison.OrdinalIgnoreCase) >= 0 Then
+                                                        Dim val = subKey.GetValue(vName)?.ToString()
+                                                        sb.AppendLine($"    * Driver key [{vName}]: {val} (0 = Disabled)")
+                                                    End If
+                                                Next
+                                                Exit For
+                                            End If
+                                        End If
+                                    End Using
+                                Next
+                            End If
+                        End Using
                     End If
                 Next
-            Catch
-            End Try
-
-            For Each adapter As Management.ManagementObject In searcher.Get()
-                Dim connName As String = adapter("NetConnectionID")?.ToString()
-                Dim devName As String = adapter("Name")?.ToString()
-                Dim pnpDeviceId As String = adapter("PNPDeviceID")?.ToString()
-                Dim deviceGuid As String = adapter("GUID")?.ToString()
-
-                sb.AppendLine($"  - Adapter: {connName} ({devName})")
-
-                Dim allowedToTurnOff As String = "Unknown (Run as Admin)"
-                If Not String.IsNullOrEmpty(pnpDeviceId) AndAlso pnpStatus.Count > 0 Then
-                    ' The first power entry whose instance name begins with the adapter's PNP
-                    ' device ID is used.
-                    Dim match = pnpStatus.FirstOrDefault(Function(kvp) kvp.Key.StartsWith(pnpDeviceId, StringComparison.OrdinalIgnoreCase))
-                    If match.Key IsNot Nothing Then
-                        allowedToTurnOff = If(match.Value, "TRUE (WARNING: Windows is allowed to turn off adapter!)", "False (OK)")
-                    End If
-                End If
-                sb.AppendLine($"    * Windows allowed to turn off device (PnP): {allowedToTurnOff}")
-
-                If Not String.IsNullOrEmpty(deviceGuid) Then
-                    Dim baseRegPath As String = "SYSTEM\CurrentControlSet\Control\Class\{4d36e972-e325-11ce-bfc1-08002be10318}"
-                    Using baseKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(baseRegPath)
-                        If baseKey IsNot Nothing Then
-                            For Each subKeyName In baseKey.GetSubKeyNames()
-                                Using subKey As Microsoft.Win32.RegistryKey = baseKey.OpenSubKey(subKeyName)
-                                    If subKey IsNot Nothing Then
-                                        Dim netCfgId As String = subKey.GetValue("NetCfgInstanceId")?.ToString()
-                                        ' Driver subkeys are matched to the adapter by
-                                        ' NetCfgInstanceId. The search stops at the first match.
-                                        If String.Equals(netCfgId, deviceGuid, StringComparison.OrdinalIgnoreCase) Then
-                                            Dim valNames = subKey.GetValueNames()
-                                            For Each vName In valNames
-                                                ' Only values whose names contain these fragments
-                                                ' are listed.
-                                                If vName.IndexOf("EEE", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-                                                   vName.IndexOf("Green", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-                                                   vName.IndexOf("PowerSaving", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
-                                                   vName.IndexOf("Idle", StringComparison.OrdinalIgnoreCase) >= 0 Then
-                                                    Dim val = subKey.GetValue(vName)?.ToString()
-                                                    sb.AppendLine($"    * Driver key [{vName}]: {val} (0 = Disabled)")
-                                                End If
-                                            Next
-                                            Exit For
-                                        End If
-                                    End If
-                                End Using
-                            Next
-                        End If
-                    End Using
-                End If
-            Next
+            End Using
         Catch ex As Exception
             sb.AppendLine("  - Error reading network adapter power settings: " & ex.Message)
         End Try
