@@ -80,7 +80,7 @@ Public Class Form1
         Public HaWebOk As Boolean
         Public HaWebStatus As String
         Public RouterPing As String
-        Public GoogleDnsPing As String
+        Public ExternalDnsPing As String
         Public NetworkAvailable As String
         Public CPU As Double
         Public RAM As Double
@@ -327,7 +327,7 @@ Public Class Form1
                $"HA Ping={M.HaPing} | " &
                $"HA Web={webStatus} | " &
                $"Router={M.RouterPing} | " &
-               $"DNS={M.GoogleDnsPing} | " &
+               $"DNS={M.ExternalDnsPing} | " &
                $"CPU={M.CPU:0.0}% | " &
                $"RAM={M.RAM:0.0}% | " &
                $"DiskC={M.FreeDiskGB:0.0}GB | " &
@@ -660,7 +660,7 @@ Public Class Form1
         S.HaPing = HaPingResult.Item1
         S.HaPingMs = HaPingResult.Item2
         S.RouterPing = PingHostDetailed(RouterIpAddress).Item1
-        S.GoogleDnsPing = PingHostDetailed(ExternalDnsIp).Item1
+        S.ExternalDnsPing = PingHostDetailed(ExternalDnsIp).Item1
         S.NetworkAvailable = If(NetworkInterface.GetIsNetworkAvailable(), "YES", "NO")
         S.CPU = Math.Round(CpuCounter.NextValue(), 1)
         S.RAM = Math.Round(GetRamUsagePercent(), 1)
