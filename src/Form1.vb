@@ -309,7 +309,7 @@ Public Class Form1
 
         ' Takes the top three by CPU and by RAM. An empty list yields "No measurable spike" or
         ' "N/A".
-        Dim cpuSummary As Tuple(Of String, String) = Tuple.Create(
+        Return Tuple.Create(
             If(cpuList.OrderByDescending(Function(x) x.Item2).Take(3).Select(Function(x) $"{x.Item1} ({x.Item2:0.0}%)").Any(),
                String.Join(", ", cpuList.OrderByDescending(Function(x) x.Item2).Take(3).Select(Function(x) $"{x.Item1} ({x.Item2:0.0}%)")),
                "No measurable spike"),
@@ -317,7 +317,6 @@ Public Class Form1
                String.Join(", ", ramList.OrderByDescending(Function(x) x.Item2).Take(3).Select(Function(x) $"{x.Item1} ({x.Item2}MB)")),
                "N/A")
         )
-        Return cpuSummary
     End Function
 
     Private Function FormatStatusLine(M As MetricSnapshot) As String
