@@ -590,7 +590,7 @@ Public Class Form1
     Private Function GetSystemUptime() As String
         ' Timestamp divided by frequency gives seconds, and multiplying by 1000 gives milliseconds
         ' for TimeSpan.
-        Dim rawUptime As Double = CDbl(Stopwatch.GetTimestamp()) / Stopwatch.Frequency * 1000.0
+        Dim rawUptime As Double = Stopwatch.GetTimestamp() / Stopwatch.Frequency * 1000.0
         Dim uptimeTimeSpan As TimeSpan = TimeSpan.FromMilliseconds(rawUptime)
         Return $"{uptimeTimeSpan.Days}d {uptimeTimeSpan.Hours}h {uptimeTimeSpan.Minutes}m"
     End Function
