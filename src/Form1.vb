@@ -519,12 +519,12 @@ Public Class Form1
         Dim logNames() As String = {"System", "Application"}
         For Each logName In logNames
             Try
-                Using Log As New EventLog(logName)
+                Using windowsLog As New EventLog(logName)
                     Dim count As Integer = 0
                     ' Walks newest-first and stops at the first entry older than three minutes,
                     ' taking at most five errors or warnings per log.
-                    For i As Integer = Log.Entries.Count - 1 To 0 Step -1
-                        Dim Entry As EventLogEntry = Log.Entries(i)
+                    For i As Integer = windowsLog.Entries.Count - 1 To 0 Step -1
+                        Dim Entry As EventLogEntry = windowsLog.Entries(i)
                         If Entry.TimeGenerated < fromTime Then Exit For
                         If Entry.EntryType = EventLogEntryType.Error OrElse Entry.EntryType = EventLogEntryType.Warning Then
                             ' Messages are flattened to one line and cut at 180 characters to keep
