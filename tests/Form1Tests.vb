@@ -1,10 +1,10 @@
 ''' <summary>
-''' The jobs of NetworkMonitor, each through Form1 as the program runs it. They run one at a time:
+''' What NetworkMonitor does, each through Form1 as the program runs it. They run one at a time:
 ''' the program's folder is relative to the current directory.
 ''' </summary>
 Public Class Form1Tests
 
-    ' Job 1: the start.
+    ' The start.
     <Fact> Public Sub Start_ShowsHeaderInWindowAndInNewLogFile()
         Monitor.Run(True, {}, Sub(m)
                                   Assert.Equal("DraroFen NetworkMonitor log", m.Form.Text)
@@ -17,7 +17,7 @@ Public Class Form1Tests
                               End Sub)
     End Sub
 
-    ' Job 2: config.ini is read with its rules.
+    ' config.ini is read with its rules.
     <Fact> Public Sub Config_ReadsKeysWithItsRulesAndKeepsDefaultsForBadValues()
         Monitor.Unshown({"; VmName=Commented", "# VmName=Hashed", "[VirtualBox]", "vmname = First VM", "VmName=Last VM", "noequals", "=orphan",
                          "HaWebUrl=http://127.0.0.1:1/?a=b", "HaIpAddress=", "CpuWarningThreshold=92,5", "MinFreeDiskSpaceGB=7.5",
@@ -35,7 +35,7 @@ Public Class Form1Tests
                         End Sub)
     End Sub
 
-    ' Job 2: a first start writes the defaults, without the timer running.
+    ' A first start writes the defaults, without the timer running.
     <Fact> Public Sub Config_FirstStartWritesDefaults()
         Monitor.Unshown({}, Sub(m)
                                 m.Invoke("LoadOrCreateConfigIni")
@@ -47,7 +47,7 @@ Public Class Form1Tests
                             End Sub)
     End Sub
 
-    ' Job 3: README.txt from the embedded resource, never over an existing one.
+    ' README.txt from the embedded resource, never over an existing one.
     <Fact> Public Sub Readme_WrittenFromResourceOnlyWhenMissing()
         Monitor.Unshown({}, Sub(m)
                                 Dim readme As String = Path.Combine(m.AppFolder, "README.txt")
@@ -61,7 +61,7 @@ Public Class Form1Tests
                             End Sub)
     End Sub
 
-    ' Job 4: the startup deep diagnostics read the VM state and the tail of VBox.log.
+    ' The startup deep diagnostics read the VM state and the tail of VBox.log.
     <Fact> Public Sub DeepDiagnostics_LogVmStateAndLast35LinesOfVBoxLog()
         Dim stub As String = Path.Combine(RepoRoot(), "stubs", "VBoxManage")
         Dim vmFolder As String = Path.Combine(Path.GetTempPath(), "nm-vm-" & Guid.NewGuid().ToString("N"))
@@ -78,7 +78,7 @@ Public Class Form1Tests
                     Sub(m) Assert.Contains("  VBoxManage.exe not found at: " & Path.Combine(vmFolder, "missing"), m.LogText()))
     End Sub
 
-    ' Job 5: ALERT with deep diagnostics, [ERROR PERSISTS] every 30 s, then RECOVERED.
+    ' ALERT with deep diagnostics, [ERROR PERSISTS] every 30 s, then RECOVERED.
     <Fact> Public Sub HealthCheck_AlertsPersistsAndRecovers()
         Monitor.Run(False, {},
                     Sub(m)
@@ -94,7 +94,7 @@ Public Class Form1Tests
                     End Sub)
     End Sub
 
-    ' Job 6: the heartbeat with the 30-min statistics.
+    ' The heartbeat with the 30-min statistics.
     <Fact> Public Sub Heartbeat_LoggedAfter30MinutesWithStatistics()
         Monitor.Run(True, {"CpuWarningThreshold=101"},
                     Sub(m)
@@ -107,7 +107,7 @@ Public Class Form1Tests
                     End Sub)
     End Sub
 
-    ' Job 7: sustained high CPU warns on the N-th high tick and logs when it normalizes.
+    ' Sustained high CPU warns on the N-th high tick and logs when it normalizes.
     <Fact> Public Sub HighCpu_WarnsOnSecondHighTickAndNormalizes()
         Monitor.Run(True, {"CpuWarningThreshold=0", "CpuConsecutiveHitsRequired=2"},
                     Sub(m)
@@ -121,7 +121,7 @@ Public Class Form1Tests
                     End Sub)
     End Sub
 
-    ' Job 8: one low disk warning per dip, re-armed when space is back.
+    ' One low disk warning per dip, re-armed when space is back.
     <Fact> Public Sub LowDisk_WarnsOncePerDip()
         Monitor.Run(True, {"MinFreeDiskSpaceGB=1000000000"},
                     Sub(m)
@@ -136,7 +136,7 @@ Public Class Form1Tests
                     End Sub)
     End Sub
 
-    ' Job 9: network events, raised on a pool thread as NetworkChange does.
+    ' Network events, raised on a pool thread as NetworkChange does.
     <Fact> Public Sub NetworkEvents_LogAdaptersAddedRemovedAndChanged()
         Monitor.Run(True, {},
                     Sub(m)
