@@ -102,8 +102,9 @@ Public Class Form1Tests
                         Assert.Equal(0, m.Count("HEARTBEAT"))
                         m.SetField("LastHeartbeatTime", DateTime.Now.AddMinutes(-31))
                         m.WaitForLog("   30-min Statistics -> CPU: Min=")
-                        Assert.Contains("| HEARTBEAT (All OK) | ", m.LogText())
-                        Assert.Contains("| HA Ping: Min=", m.LogText())
+                        Dim logged As String = m.LogText()
+                        Assert.Contains("| HEARTBEAT (All OK) | ", logged)
+                        Assert.Contains("| HA Ping: Min=", logged)
                     End Sub)
     End Sub
 
